@@ -48,14 +48,13 @@ Public Class Form1
         'Open the serial port
         If InitPriberoPort(cmbPorts.SelectedItem.ToString) = True Then
             lblConnectStatus.Text = "Connected"
-            ' Sending is enabled only after a port name has been accepted.
+            ' Sending is enabled only after the port has been named and opened.
             btnSendCommand.Enabled = True
         Else
             lblConnectStatus.Text = "Not Connected"
+            btnSendCommand.Enabled = False
         End If
 
-        'Open serial port and start communication
-        PriberoSerialPort.Open()
         PortTimeOut.Restart()
         'Wait for the port to open
         While (PriberoSerialPort.IsOpen = False) And (PortTimeOut.ElapsedMilliseconds < 1000)
@@ -64,7 +63,8 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Returns False if the name cannot be set, including when no port is listed for the fallback.
+    ''' Returns False if the name cannot be set, including when no port is listed for the fallback,
+    ''' or if the port cannot be opened.
     ''' </summary>
     Private Function InitPriberoPort(Optional ByVal PortName As String = "") As Boolean
 
@@ -75,6 +75,8 @@ Public Class Form1
             Else
                 PriberoSerialPort.PortName = cmbPorts.Items(0).ToString
             End If
+            'Open serial port and start communication
+            PriberoSerialPort.Open()
             Return True
         Catch ex As System.Exception
             Return False
@@ -148,9 +150,9 @@ Public Class Form1
 
         If Me.InvokeRequired Then
             Dim obj() As Object = {itemName}
-            ' Invoke is synchronous, so the receive thread waits until the UI thread has added the
-            ' item.
-            Me.Invoke(New UpdateListDelegate(AddressOf UpdateList), obj)
+            ' BeginInvoke does not wait for the UI thread, so a Close on the UI thread cannot deadlock
+            ' with the receive thread.
+            Me.BeginInvoke(New UpdateListDelegate(AddressOf UpdateList), obj)
             Exit Sub
         End If
 
@@ -416,12 +418,6 @@ Public Class Form1
         Next
 
 
-        ' In text mode, text without a closing carriage return is shown at the end of each read
-        ' rather than held for the next read.
-        If (PrintData <> "") And Not CurrentlyScanningBinary Then
-            UpdateList(PrintData & vbCrLf)
-            PrintData = ""
-        End If
 
     End Sub
 
@@ -431,6 +427,7 @@ Public Class Form1
         '***************************************************************************************************
         'Code to reset port to defaults
         Connect()
+        If PriberoSerialPort.IsOpen = False Then Exit Sub
         ' &H1C200 is 115200 baud. These settings are applied after Connect has opened the port.
         PriberoSerialPort.BaudRate = &H1C200
         PriberoSerialPort.DataBits = 8

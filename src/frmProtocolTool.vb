@@ -25,12 +25,19 @@ Public Class frmProtocolTool
         'Set number on selected port
         PriberoSerialPort.PortName = cmbPorts.SelectedItem.ToString
 
+        'Open serial port
+        Try
+            PriberoSerialPort.Open()
+        Catch ex As Exception
+            'A missing or busy port is not connected
+            lblConnectStatus.Text = "Not Connected"
+            btnSendCommand.Enabled = False
+            Exit Sub
+        End Try
+
         'Connected
         lblConnectStatus.Text = "Connected"
         btnSendCommand.Enabled = True
-
-        'Open serial port
-        PriberoSerialPort.Open()
 
         PortTimeOut.Start()
         While PriberoSerialPort.IsOpen = False And PortTimeOut.ElapsedMilliseconds < 1000
@@ -105,9 +112,9 @@ Public Class frmProtocolTool
     Private Sub UpdateList(ByVal itemName As String)
         'Updates list regardless of which thread data is coming in on.
         If Me.InvokeRequired Then
-            ' Invoke blocks the serial-port thread until the UI thread has added the item, so list
-            ' items keep their arrival order.
-            Me.Invoke(New UpdateListDelegate(AddressOf UpdateList), itemName)
+            ' BeginInvoke does not wait for the UI thread, so a Close on the UI thread cannot deadlock
+            ' with the serial-port thread. Queued items keep their arrival order.
+            Me.BeginInvoke(New UpdateListDelegate(AddressOf UpdateList), itemName)
         Else
             lbOutput.Items.Add(itemName)
         End If
@@ -142,9 +149,10 @@ Public Class frmProtocolTool
                 If (ByteValue And 1) = 0 Then
                     'A data byte has been found of the format 0xnn. This is the first data byte that was included in the first sample, which should be thrown away. 
                     CurrentlyScanningBinary = False
+                    PurgeBuffer = False
                     AsciiString = ""
-                    ' The rest of this read is dropped, including the flush at the end. From now
-                    ' on CurrentlyScanningBinary is False, so later bytes take the ASCII path.
+                    ' The rest of this read is dropped. From now on CurrentlyScanningBinary is
+                    ' False, so later bytes take the ASCII path.
                     Exit Sub
                 End If
                 '(IN THEORY, REMAINING BYTES SHOULD BE PROCESSED LIKE A COMMAND. ONCE WE'RE DONE IGNORING EXTRA SAMPLES, DATA SHOULD BE AVAILABLE ONCE AGAIN.)
@@ -304,14 +312,8 @@ Public Class frmProtocolTool
 
             End Select
         Next ByteValue
-        ' Text left without a carriage return at the end of a read is shown as its own item, so a
-        ' reply split across two reads appears as two list items.
-        If AsciiString <> "" And CurrentlyScanningBinary = False Then 'Check first condition so that "" doars not show when the system is being initialized
-            'If data received is an instance command and the string is empty (there was an error in decoding the sample), add whatever has been decoded so far and clear the string so new bytes can be read.
-            'CurrentlyScanningBinary = False means that it just processed the trailing bytes before a scan has finished. It will not display the trailing bytes. This section is not to be executed after a scan is stopped.
-            UpdateList(AsciiString & vbCrLf)
-            AsciiString = ""
-        End If
+        ' Text left without a carriage return at the end of a read is kept, so a reply split
+        ' across two reads is listed whole when its carriage return arrives.
 
     End Sub
 
@@ -325,6 +327,7 @@ Public Class frmProtocolTool
     Private Sub cmbPorts_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbPorts.SelectedIndexChanged
         'Connect to serial port
         Connect()
+        If PriberoSerialPort.IsOpen = False Then Exit Sub
 
         'define serial port properties
         PriberoSerialPort.BaudRate = 115200

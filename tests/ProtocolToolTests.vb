@@ -28,7 +28,7 @@ Public Class ProtocolToolTests
     Private Sub Connect(Model As String)
         Form.Invoke(Sub() Form.cmbPorts.SelectedItem = Port)
         Assert.True(WaitUntil(Function() Lines().Contains($"info 1 {Model}0")))
-        ' The form records the model just after it lists the reply.
+        ' The form may record the model just after the reply is listed.
         Thread.Sleep(200)
     End Sub
 
@@ -70,6 +70,16 @@ Public Class ProtocolToolTests
     End Sub
 
     <Fact>
+    Public Sub ConnectToAPortThatHasGoneShowsNotConnected()
+        Open("155", "1")
+        Process.Start("kill", Device.Id.ToString()).WaitForExit()
+        Assert.True(WaitUntil(Function() Not IO.File.Exists(Port)))
+        Form.Invoke(Sub() Form.cmbPorts.SelectedItem = Port)
+        Assert.Equal("Not Connected", Form.Invoke(Function() Form.lblConnectStatus.Text))
+        Assert.False(Form.Invoke(Function() Form.btnSendCommand.Enabled))
+    End Sub
+
+    <Fact>
     Public Sub SendShowsTheReplyAndClearsTheBox()
         Open("155", "1")
         Connect("155")
@@ -89,6 +99,9 @@ Public Class ProtocolToolTests
         Dim Stopped = Lines().Length
         Thread.Sleep(500)
         Assert.Equal(Stopped, Lines().Length)
+        ' A second stop after the scan has ended gets its reply listed.
+        Send("S0")
+        Assert.True(WaitUntil(Function() Lines().Last() = "S0"))
         Send("hello")
         Assert.True(WaitUntil(Function() Lines().Last() = "hello"))
     End Sub

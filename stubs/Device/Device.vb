@@ -93,8 +93,12 @@ Module Device
         Return Bytes.ToArray()
     End Function
 
+    ' A text reply is written in two pieces with a pause between, as a serial link may deliver it.
     Private Sub Send(Text As String)
-        Write(Text.Select(Function(Character) CByte(AscW(Character))).ToArray())
+        Dim Bytes = Text.Select(Function(Character) CByte(AscW(Character))).ToArray()
+        Write(Bytes.Take(Bytes.Length \ 2).ToArray())
+        Threading.Thread.Sleep(50)
+        Write(Bytes.Skip(Bytes.Length \ 2).ToArray())
     End Sub
 
     Private Sub Write(Bytes As Byte())
