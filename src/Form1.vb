@@ -1,6 +1,4 @@
-Imports System.Threading
 Imports System.IO.Ports
-Imports System.Security.AccessControl
 
 
 Public Class Form1
@@ -149,10 +147,9 @@ Public Class Form1
         ' any thread other than the one in which it was created.  Therefore, we use a delegate to call the gui component.
 
         If Me.InvokeRequired Then
-            Dim obj() As Object = {itemName}
             ' BeginInvoke does not wait for the UI thread, so a Close on the UI thread cannot deadlock
             ' with the receive thread.
-            Me.BeginInvoke(New UpdateListDelegate(AddressOf UpdateList), obj)
+            Me.BeginInvoke(New UpdateListDelegate(AddressOf UpdateList), itemName)
             Exit Sub
         End If
 
@@ -188,10 +185,10 @@ Public Class Form1
 
         For Each IndividualByte In ByteBuffer
             'Collects data from the buffer and discards the first two bytes after initialization is done
-            While (InitialByteCount < 2) And (IndividualByte And 1) <> 0 And ScanInitialized And CurrentlyScanningBinary And (AsciiData = False)
+            If (InitialByteCount < 2) And (IndividualByte And 1) <> 0 And ScanInitialized And CurrentlyScanningBinary And (AsciiData = False) Then
                 InitialByteCount += 1
                 Continue For
-            End While
+            End If
 
             ScanInitialized = False
 
@@ -428,8 +425,8 @@ Public Class Form1
         'Code to reset port to defaults
         Connect()
         If PriberoSerialPort.IsOpen = False Then Exit Sub
-        ' &H1C200 is 115200 baud. These settings are applied after Connect has opened the port.
-        PriberoSerialPort.BaudRate = &H1C200
+        ' These settings are applied after Connect has opened the port.
+        PriberoSerialPort.BaudRate = 115200
         PriberoSerialPort.DataBits = 8
         PriberoSerialPort.StopBits = StopBits.One
         PriberoSerialPort.Parity = Parity.None
