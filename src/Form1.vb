@@ -169,7 +169,7 @@ Public Class Form1
         Dim IndividualByte As Byte
         ' Static locals keep their values between DataReceived calls, so a byte pair or text line
         ' split across two reads is still joined.
-        Static MSB As Short
+        Static LowBits As Short
         Static CarryBit As Boolean
         Static OutputData As Short
 
@@ -253,7 +253,7 @@ Public Class Form1
                                     PrintData = ""
 
                                     'Shifts bits right once
-                                    MSB = IndividualByte >> 1
+                                    LowBits = IndividualByte >> 1
 
                                     CarryBit = True
 
@@ -268,7 +268,7 @@ Public Class Form1
                                     OutputData = OutputData << 7
 
                                     'Adds together the LSB and MSB portions together to get the total voltage returned
-                                    OutputData = OutputData Or MSB
+                                    OutputData = OutputData Or LowBits
 
                                     'inverts the most significant bit of the number
                                     OutputData = OutputData Xor (&H1 << 13)
@@ -293,9 +293,9 @@ Public Class Form1
                                     ' shifts one place to the right to get rid of MSB
                                     IndividualByte = IndividualByte >> 1
 
-                                    MSB = 0
+                                    LowBits = 0
 
-                                    MSB = MSB Or IndividualByte
+                                    LowBits = LowBits Or IndividualByte
 
                                     CarryBit = True
 
@@ -313,7 +313,7 @@ Public Class Form1
                                     PrintData = ""
 
                                     'Shifts bits right three times
-                                    MSB = IndividualByte >> 3
+                                    LowBits = IndividualByte >> 3
 
                                     CarryBit = True
 
@@ -328,7 +328,7 @@ Public Class Form1
                                     OutputData = OutputData << 5
 
                                     'Adds together the LSB and MSB portions together to get the total voltage returned
-                                    OutputData = OutputData Or MSB
+                                    OutputData = OutputData Or LowBits
 
                                     'inverts the most significant bit of the number
                                     OutputData = OutputData Xor (&H1 << 11)
@@ -348,9 +348,9 @@ Public Class Form1
                                     ' shifts three places to the right to get rid of the status bits
                                     IndividualByte = IndividualByte >> 3
 
-                                    MSB = 0
+                                    LowBits = 0
 
-                                    MSB = MSB Or IndividualByte
+                                    LowBits = LowBits Or IndividualByte
 
                                     CarryBit = True
 
@@ -370,9 +370,9 @@ Public Class Form1
                                     ' shifts three places to the right to get rid of the status bits
                                     IndividualByte = IndividualByte >> 3
 
-                                    MSB = 0
+                                    LowBits = 0
 
-                                    MSB = MSB Or IndividualByte
+                                    LowBits = LowBits Or IndividualByte
 
                                     CarryBit = True
 
@@ -382,7 +382,7 @@ Public Class Form1
                                     OutputData = OutputData << 5
 
                                     'Adds together the LSB and MSB portions together to get the total voltage returned
-                                    OutputData = OutputData Or MSB
+                                    OutputData = OutputData Or LowBits
 
                                     'inverts the most significant bit of the number
                                     OutputData = OutputData Xor (&H1 << 11)
@@ -402,9 +402,9 @@ Public Class Form1
                                     ' shifts three places to the right to get rid of the status bits
                                     IndividualByte = IndividualByte >> 3
 
-                                    MSB = 0
+                                    LowBits = 0
 
-                                    MSB = MSB Or IndividualByte
+                                    LowBits = LowBits Or IndividualByte
 
                                     CarryBit = True
 
