@@ -133,7 +133,7 @@ Public Class frmProtocolTool
         ' Static locals keep their values between DataReceived events, so a sample whose two bytes
         ' arrive in separate reads is still joined.
         Static SignExtendedSample As Short, ShiftedBytes As Short
-        Static SignExtended As Boolean, AsciiString As String
+        Static AwaitingHighByte As Boolean, AsciiString As String
         Dim ByteValue As Byte
         For Each ByteValue In ByteBuffer
             ' While a binary scan starts, up to two leading odd bytes are dropped.
@@ -194,21 +194,21 @@ Public Class frmProtocolTool
                     'In binary mode, single data bits will arrive in a clearly defined order. These will get assembled in bytes
                     'The least significant byte will arrive first. All bits within the lower byte (and samples when the number of channels is > 1) will arrive before the next byte
                     'The most significatn byte will send a # of bits equal to the sampling rate (SR) on the lower 2, 3 or 4 bits. 
-                    If (ByteValue And 1) = 0 Then SignExtended = False
+                    If (ByteValue And 1) = 0 Then AwaitingHighByte = False
                     'If character is a device command, the 0x1 bit of the upper byte has to be set
                     'To increase speed in ADC data transmission, this bit will only be set at finite or continuous scan rates
                     Select Case ModelNumber
                         Case "DI-155", "DI-245"
                             Select Case True 'Character is only 'command' if currently not reading ADC bits. The scan commands will come in the same format. To keep them from generating errors (i.e. if they coincide with bytes with the 0x1001010xnn format), that byte has to be ignored. Scan commands are sent in ASCII, so they will be identified before the byte reaches this point.
-                                Case (ByteValue And 1) = 0 And Not SignExtended 'Data byte (first byte of a sample with n channel sampled has to have this format). All bits have to be extracted and added to the sequence until the next two bits have been extracted
+                                Case (ByteValue And 1) = 0 And Not AwaitingHighByte 'Data byte (first byte of a sample with n channel sampled has to have this format). All bits have to be extracted and added to the sequence until the next two bits have been extracted
                                     UpdateList(AsciiString)
                                     AsciiString = ""
                                     ' Decodes a 14-bit sample: bits 1-7 of this even byte become
                                     ' bits 0-6, and bits 1-7 of the next odd byte become bits
                                     ' 7-13.
                                     ShiftedBytes = CShort(ByteValue >> 1)
-                                    SignExtended = True
-                                Case SignExtended 'Extend from a 13- or 12-bit 2's complement number to a 16-bit 2's complement number
+                                    AwaitingHighByte = True
+                                Case AwaitingHighByte 'Extend from a 13- or 12-bit 2's complement number to a 16-bit 2's complement number
                                     SignExtendedSample = CShort(ByteValue >> 1)
                                     SignExtendedSample <<= 7          'Shift 7 to the left so sign comes to the left.
                                     SignExtendedSample = SignExtendedSample Or ShiftedBytes
@@ -227,30 +227,30 @@ Public Class frmProtocolTool
                                     End If
                                     'Add sample to the string, reset flag so low byte is specified again.
                                     AsciiString = AsciiString & SignExtendedSample.ToString
-                                    SignExtended = False
+                                    AwaitingHighByte = False
                                 ' An odd byte arriving after a completed sample starts the next
                                 ' channel on the same line, separated by ", ".
-                                Case Not SignExtended
+                                Case Not AwaitingHighByte
                                     'Starts at highbyte, goes to lower byte, must be shifted
                                     ByteValue = ByteValue >> 1
                                     'Shift byte, erase the remaining 8 bits of the ShiftedBytes 16 bit integer
                                     ShiftedBytes = 0
                                     ShiftedBytes = ByteValue
-                                    SignExtended = True
+                                    AwaitingHighByte = True
                                     AsciiString = AsciiString & ", "
                                 Case Else
                             End Select
                         Case "DI-145" 'DI-145 has a different pinout and a different # of bits
                             'Same as above, but waiting for (1 + SR) bytes for data bits to be totally extracted.
                             Select Case True 'Character is only 'command' if currently not reading ADC bits. The scan commands will come in the same format. To keep them from generating errors (i.e. if they coincide with bytes with the 0x1001010xnn format), that byte has to be ignored. Scan commands are sent in ASCII, so they will be identified before the byte reaches this point.
-                                Case (ByteValue And 1) = 0 And Not SignExtended 'Data byte (first byte of a sample with n channel sampled has to have this format). All bits have to be extracted and added to the sequence until the next two bits have been extracted
+                                Case (ByteValue And 1) = 0 And Not AwaitingHighByte 'Data byte (first byte of a sample with n channel sampled has to have this format). All bits have to be extracted and added to the sequence until the next two bits have been extracted
                                     UpdateList(AsciiString)
                                     AsciiString = ""
                                     ' Only bits 3-7 of the low byte are kept. Bits 1-7 of the next
                                     ' byte go above them at bit 5, so the sample is 12 bits.
                                     ShiftedBytes = CShort(ByteValue >> 3)
-                                    SignExtended = True
-                                Case SignExtended
+                                    AwaitingHighByte = True
+                                Case AwaitingHighByte
                                     SignExtendedSample = CShort(ByteValue >> 1)
                                     SignExtendedSample <<= 5
                                     SignExtendedSample = SignExtendedSample Or ShiftedBytes
@@ -263,26 +263,26 @@ Public Class frmProtocolTool
                                         SignExtendedSample = SignExtendedSample Or &HFFFFF800
                                     End If
                                     AsciiString = AsciiString & SignExtendedSample.ToString
-                                    SignExtended = False
-                                Case Not SignExtended
+                                    AwaitingHighByte = False
+                                Case Not AwaitingHighByte
                                     ByteValue = ByteValue >> 3
                                     ShiftedBytes = 0
                                     ShiftedBytes = ByteValue
-                                    SignExtended = True
+                                    AwaitingHighByte = True
                                     AsciiString = AsciiString & ", "
                                 Case Else
                             End Select
                         Case "DI-149"
                             'DI-149 has a different pinout (16 bits + status bit). Also, shifting has to be made in 6-bit blocks
                             Select Case True 'Character is only 'command' if currently not reading ADC bits. The scan commands will come in the same format. To keep them from generating errors (i.e. if they coincide with bytes with the 0x1001010xnn format), that byte has to be ignored. Scan commands are sent in ASCII, so they will be identified before the byte reaches this point.
-                                Case (ByteValue And 1) = 0 And Not SignExtended 'Data byte (first byte of a sample with n channel sampled has to have this format). All bits have to be extracted and added to the sequence until the next two bits have been extracted
+                                Case (ByteValue And 1) = 0 And Not AwaitingHighByte 'Data byte (first byte of a sample with n channel sampled has to have this format). All bits have to be extracted and added to the sequence until the next two bits have been extracted
                                     UpdateList(AsciiString)
                                     AsciiString = ""
                                     ByteValue >>= 3 'Add sign bit, remove status bit
                                     ShiftedBytes = 0
                                     ShiftedBytes = ByteValue
-                                    SignExtended = True
-                                Case SignExtended
+                                    AwaitingHighByte = True
+                                Case AwaitingHighByte
                                     SignExtendedSample = CShort(ByteValue >> 1)
                                     ' 16 - 11 is 5, the same shift as DI-145, so this sample also
                                     ' spans 12 bits and is sign-extended from bit 11.
@@ -295,13 +295,13 @@ Public Class frmProtocolTool
                                         SignExtendedSample = SignExtendedSample Or &HFFFFF800
                                     End If
                                     AsciiString = AsciiString & SignExtendedSample.ToString
-                                    SignExtended = False
-                                Case Not SignExtended
+                                    AwaitingHighByte = False
+                                Case Not AwaitingHighByte
                                     'Starts at highbyte, goes to lower byte, must be shifted (16 bits - 5 shaved bit + sign bit)
                                     ByteValue = ByteValue >> 3
                                     ShiftedBytes = 0
                                     ShiftedBytes = ByteValue
-                                    SignExtended = True
+                                    AwaitingHighByte = True
                                     AsciiString = AsciiString & ", "
                                 Case Else
                             End Select
