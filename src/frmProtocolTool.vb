@@ -206,10 +206,10 @@ Public Class frmProtocolTool
                                     ' Decodes a 14-bit sample: bits 1-7 of this even byte become
                                     ' bits 0-6, and bits 1-7 of the next odd byte become bits
                                     ' 7-13.
-                                    ShiftedBytes = CShort(ByteValue >> 1)
+                                    ShiftedBytes = ByteValue >> 1
                                     AwaitingHighByte = True
                                 Case AwaitingHighByte 'Extend from a 13- or 12-bit 2's complement number to a 16-bit 2's complement number
-                                    SignExtendedSample = CShort(ByteValue >> 1)
+                                    SignExtendedSample = ByteValue >> 1
                                     SignExtendedSample <<= 7          'Shift 7 to the left so sign comes to the left.
                                     SignExtendedSample = SignExtendedSample Or ShiftedBytes
                                     ' Flipping bit 13 turns the offset value into two's
@@ -248,10 +248,10 @@ Public Class frmProtocolTool
                                     AsciiString = ""
                                     ' Only bits 3-7 of the low byte are kept. Bits 1-7 of the next
                                     ' byte go above them at bit 5, so the sample is 12 bits.
-                                    ShiftedBytes = CShort(ByteValue >> 3)
+                                    ShiftedBytes = ByteValue >> 3
                                     AwaitingHighByte = True
                                 Case AwaitingHighByte
-                                    SignExtendedSample = CShort(ByteValue >> 1)
+                                    SignExtendedSample = ByteValue >> 1
                                     SignExtendedSample <<= 5
                                     SignExtendedSample = SignExtendedSample Or ShiftedBytes
                                     ' Low byte &H08 and high byte &H81 give 1 Or &H800 = &H801,
@@ -283,7 +283,7 @@ Public Class frmProtocolTool
                                     ShiftedBytes = ByteValue
                                     AwaitingHighByte = True
                                 Case AwaitingHighByte
-                                    SignExtendedSample = CShort(ByteValue >> 1)
+                                    SignExtendedSample = ByteValue >> 1
                                     ' 16 - 11 is 5, the same shift as DI-145, so this sample also
                                     ' spans 12 bits and is sign-extended from bit 11.
                                     SignExtendedSample <<= (16 - 11)
